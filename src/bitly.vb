@@ -295,6 +295,182 @@ End Class
 
 
 ''' <summary>
+''' Every field starts as String.Empty, so a field left unset is not added to the request.
+''' </summary>
+Public Class bly_shorten_parameters
+    Public Sub New()
+
+    End Sub
+    Private _Long_URL As String = String.Empty
+    Private _Domain As String = String.Empty
+    Private _x_login As String = String.Empty
+    Private _x_apiKey As String = String.Empty
+    Public Property Long_URL() As String
+        Get
+            Return _Long_URL
+        End Get
+        Set(ByVal value As String)
+            _Long_URL = value
+        End Set
+    End Property
+    Public Property Domain() As String
+        Get
+            Return _Domain
+        End Get
+        Set(ByVal value As String)
+            _Domain = value
+        End Set
+    End Property
+    Public Property x_login() As String
+        Get
+            Return _x_login
+        End Get
+        Set(ByVal value As String)
+            _x_login = value
+        End Set
+    End Property
+    Public Property x_apiKey() As String
+        Get
+            Return _x_apiKey
+        End Get
+        Set(ByVal value As String)
+            _x_apiKey = value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Every field starts as String.Empty. After a non-"200" reply these stay empty while Status
+''' holds the code and text.
+''' </summary>
+Public Class bly_shorten_results
+    Public Sub New()
+
+    End Sub
+    Private _URL As String = String.Empty
+    Private _Hash As String = String.Empty
+    Private _Global_Hash As String = String.Empty
+    Private _Long_URL As String = String.Empty
+    Private _New_Hash As String = String.Empty
+    Public Status As New bly_error_status
+    Public Property URL() As String
+        Get
+            Return _URL
+        End Get
+        Set(ByVal value As String)
+            _URL = value
+        End Set
+    End Property
+    Public Property Hash() As String
+        Get
+            Return _Hash
+        End Get
+        Set(ByVal value As String)
+            _Hash = value
+        End Set
+    End Property
+    Public Property Global_Hash() As String
+        Get
+            Return _Global_Hash
+        End Get
+        Set(ByVal value As String)
+            _Global_Hash = value
+        End Set
+    End Property
+    Public Property Long_URL() As String
+        Get
+            Return _Long_URL
+        End Get
+        Set(ByVal value As String)
+            _Long_URL = value
+        End Set
+    End Property
+    Public Property New_Hash() As String
+        Get
+            Return _New_Hash
+        End Get
+        Set(ByVal value As String)
+            _New_Hash = value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Both fields start as String.Empty, so a field left unset is not added to the request.
+''' </summary>
+Public Class bly_expand_parameters
+    Public Sub New()
+
+    End Sub
+    Private _Hash As String = String.Empty
+    Private _Short_URL As String = String.Empty
+    Public Property Hash() As String
+        Get
+            Return _Hash
+        End Get
+        Set(ByVal value As String)
+            _Hash = value
+        End Set
+    End Property
+    Public Property Short_URL() As String
+        Get
+            Return _Short_URL
+        End Get
+        Set(ByVal value As String)
+            _Short_URL = value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Every field starts as String.Empty. After a non-"200" reply these stay empty while Status
+''' holds the code and text.
+''' </summary>
+Public Class bly_expand_results
+    Public Sub New()
+
+    End Sub
+    Private _Short_URL As String = String.Empty
+    Private _User_Hash As String = String.Empty
+    Private _Global_hash As String = String.Empty
+    Private _Long_URL As String = String.Empty
+    Public Status As New bly_error_status
+    Public Property Short_URL() As String
+        Get
+            Return _Short_URL
+        End Get
+        Set(ByVal value As String)
+            _Short_URL = value
+        End Set
+    End Property
+    Public Property User_Hash() As String
+        Get
+            Return _User_Hash
+        End Get
+        Set(ByVal value As String)
+            _User_Hash = value
+        End Set
+    End Property
+    Public Property Global_hash() As String
+        Get
+            Return _Global_hash
+        End Get
+        Set(ByVal value As String)
+            _Global_hash = value
+        End Set
+    End Property
+    Public Property Long_URL() As String
+        Get
+            Return _Long_URL
+        End Get
+        Set(ByVal value As String)
+            _Long_URL = value
+        End Set
+    End Property
+End Class
+
+
+''' <summary>
 ''' Both fields start as String.Empty, so a field left unset is not added to the request.
 ''' </summary>
 Public Class bly_clicks_parameters
@@ -383,6 +559,148 @@ Public Class bly_clicks_results
     End Property
 
 End Class
+
+''' <summary>
+''' Look is created together with the object and holds one entry per data element of the reply,
+''' in document order.
+''' </summary>
+Public Class bly_look
+    Public Sub New()
+
+    End Sub
+    Public Look As New List(Of bly_look_inner)
+    Public Status As New bly_error_status
+End Class
+
+''' <summary>
+''' One long URL of a lookup reply. A field missing from the reply is left Nothing.
+''' </summary>
+Public Class bly_look_inner
+    Public Sub New()
+
+    End Sub
+    Private _Global_hash As String = String.Empty
+    Private _Short_URL As String = String.Empty
+    Private _URL As String = String.Empty
+    Public Property Global_hash() As String
+        Get
+            Return _Global_hash
+        End Get
+        Set(ByVal value As String)
+            _Global_hash = value
+        End Set
+    End Property
+    Public Property Short_URL() As String
+        Get
+            Return _Short_URL
+        End Get
+        Set(ByVal value As String)
+            _Short_URL = value
+        End Set
+    End Property
+    Public Property URL() As String
+        Get
+            Return _URL
+        End Get
+        Set(ByVal value As String)
+            _URL = value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Both fields start as String.Empty, so a field left unset is not added to the request.
+''' </summary>
+Public Class bly_validate_parameters
+    Public Sub New()
+
+    End Sub
+    Private _x_login As String = String.Empty
+    Private _x_apiKey As String = String.Empty
+    Public Property x_login() As String
+        Get
+            Return _x_login
+        End Get
+        Set(ByVal value As String)
+            _x_login = value
+        End Set
+    End Property
+    Public Property x_apiKey() As String
+        Get
+            Return _x_apiKey
+        End Get
+        Set(ByVal value As String)
+            _x_apiKey = value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Valid holds the service's text as sent, "1" or "0"; it stays empty after a non-"200" reply.
+''' </summary>
+Public Class bly_validate_results
+    Public Sub New()
+
+    End Sub
+    Private _Valid As String = String.Empty
+    Public Status As New bly_error_status
+    Public Property Valid() As String
+        Get
+            Return _Valid
+        End Get
+        Set(ByVal value As String)
+            _Valid = value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Domain starts as String.Empty, so it is not added to the request when left unset.
+''' </summary>
+Public Class bly_pro_domain_parameters
+    Public Sub New()
+
+    End Sub
+    Private _Domain As String = String.Empty
+    Public Property Domain() As String
+        Get
+            Return _Domain
+        End Get
+        Set(ByVal value As String)
+            _Domain = value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Every field starts as String.Empty. After a non-"200" reply these stay empty while Status
+''' holds the code and text.
+''' </summary>
+Public Class bly_pro_domain_results
+    Public Sub New()
+
+    End Sub
+    Private _Bitly_pro_domain As String = String.Empty
+    Private _Domain As String = String.Empty
+    Public Status As New bly_error_status
+    Public Property Bitly_pro_domain() As String
+        Get
+            Return _Bitly_pro_domain
+        End Get
+        Set(ByVal value As String)
+            _Bitly_pro_domain = value
+        End Set
+    End Property
+    Public Property Domain() As String
+        Get
+            Return _Domain
+        End Get
+        Set(ByVal value As String)
+            _Domain = value
+        End Set
+    End Property
+End Class
+
 
 ''' <summary>
 ''' The code is kept as text exactly as received, so callers compare it with "200" rather than
