@@ -12,7 +12,7 @@ Public Class bitly
     Private our_apiKey As String = ""
 
     Private Const bly_format As String = "format=xml"
-    Private Const bly_path As String = "https://api.bit.ly/v3/"
+    Private Shared ReadOnly bly_path As String = If(Environment.GetEnvironmentVariable("BITLY_API_PATH"), "https://api.bit.ly/v3/")
     '------------------------------
     ' Begin of Functions
     '------------------------------
@@ -195,7 +195,7 @@ Public Class bitly
         Dim doc As XDocument
 
 
-        query = bly_path & "shorten?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "lookup?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
         ' Each URL adds its own "url" parameter, so the key repeats once per argument. With no
         ' arguments, none is sent.
         For Each u As String In URL
@@ -272,7 +272,7 @@ Public Class bitly
         Dim buff As String
         Dim doc As XDocument
 
-        query = bly_path & "expand?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "bitly_pro_domain?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
         If domainData.Domain <> String.Empty Then query = query & "&domain=" & enc(domainData.Domain)
 
         buff = url.DownloadString(query)
