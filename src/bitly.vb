@@ -52,7 +52,7 @@ Public Class bitly
 
         Dim ret_val As New bly_shorten_results
         Dim query As String
-        Dim url As New WebClient
+        Dim client As New WebClient
         Dim buff As String
         Dim doc As XDocument
 
@@ -67,7 +67,7 @@ Public Class bitly
         ' DownloadString throws a WebException on network failure or a non-success HTTP
         ' status. XDocument.Parse throws an XmlException on a body that is not XML. Neither is
         ' caught here, so both reach the caller.
-        buff = url.DownloadString(query)
+        buff = client.DownloadString(query)
         doc = XDocument.Parse(buff)
         ' The status code is compared as text. The data element is read only on "200". Any
         ' other code copies just the status, and the data fields keep their defaults. Element
@@ -121,7 +121,7 @@ Public Class bitly
     Public Function expand(ByVal ToExpand As bly_expand_parameters) As bly_expand_results
         Dim ret_val As New bly_expand_results
         Dim query As String
-        Dim url As New WebClient
+        Dim client As New WebClient
         Dim buff As String
         Dim doc As XDocument
 
@@ -131,7 +131,7 @@ Public Class bitly
         If ToExpand.Hash <> String.Empty Then query = query & "&hash=" & enc(ToExpand.Hash)
         If ToExpand.Short_URL <> String.Empty Then query = query & "&shortUrl=" & enc(ToExpand.Short_URL)
 
-        buff = url.DownloadString(query)
+        buff = client.DownloadString(query)
         doc = XDocument.Parse(buff)
         If doc.Root.Element("status_code").Value = "200" Then
             ret_val.Short_URL = doc.Root.Element("data").Element("short_url").Value
@@ -154,7 +154,7 @@ Public Class bitly
     Public Function clicks(ByVal linkData As bly_clicks_parameters) As bly_clicks_results
         Dim ret_val As New bly_clicks_results
         Dim query As String
-        Dim url As New WebClient
+        Dim client As New WebClient
         Dim buff As String
         Dim doc As XDocument
 
@@ -162,7 +162,7 @@ Public Class bitly
         If linkData.Hash <> String.Empty Then query = query & "&hash=" & enc(linkData.Hash)
         If linkData.Short_URL <> String.Empty Then query = query & "&shortUrl=" & enc(linkData.Short_URL)
 
-        buff = url.DownloadString(query)
+        buff = client.DownloadString(query)
         doc = XDocument.Parse(buff)
         If doc.Root.Element("status_code").Value = "200" Then
             ret_val.Short_URL = doc.Root.Element("data").Element("short_url").Value
@@ -190,7 +190,7 @@ Public Class bitly
     Public Function look(ByVal ParamArray URL As String()) As bly_look
         Dim ret_val As New bly_look
         Dim query As String
-        Dim url_data As New WebClient
+        Dim client As New WebClient
         Dim buff As String
         Dim doc As XDocument
 
@@ -202,7 +202,7 @@ Public Class bitly
             query = query & "&url=" & enc(u)
         Next
 
-        buff = url_data.DownloadString(query)
+        buff = client.DownloadString(query)
         doc = XDocument.Parse(buff)
         If doc.Root.Element("status_code").Value = "200" Then
             Dim ret_val_inner As bly_look_inner
@@ -238,7 +238,7 @@ Public Class bitly
     Public Function validate(ByVal x_data As bly_validate_parameters) As bly_validate_results
         Dim ret_val As New bly_validate_results
         Dim query As String
-        Dim url As New WebClient
+        Dim client As New WebClient
         Dim buff As String
         Dim doc As XDocument
 
@@ -246,7 +246,7 @@ Public Class bitly
         If x_data.x_login <> String.Empty Then query = query & "&x_login=" & enc(x_data.x_login)
         If x_data.x_apiKey <> String.Empty Then query = query & "&x_apiKey=" & enc(x_data.x_apiKey)
 
-        buff = url.DownloadString(query)
+        buff = client.DownloadString(query)
         doc = XDocument.Parse(buff)
         If doc.Root.Element("status_code").Value = "200" Then
             ' The service's "valid" text is assigned directly to Valid.
@@ -268,14 +268,14 @@ Public Class bitly
     Public Function pro_domain(ByVal domainData As bly_pro_domain_parameters) As bly_pro_domain_results
         Dim ret_val As New bly_pro_domain_results
         Dim query As String
-        Dim url As New WebClient
+        Dim client As New WebClient
         Dim buff As String
         Dim doc As XDocument
 
         query = bly_path & "bitly_pro_domain?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
         If domainData.Domain <> String.Empty Then query = query & "&domain=" & enc(domainData.Domain)
 
-        buff = url.DownloadString(query)
+        buff = client.DownloadString(query)
         doc = XDocument.Parse(buff)
         If doc.Root.Element("status_code").Value = "200" Then
             ret_val.Bitly_pro_domain = doc.Root.Element("data").Element("bitly_pro_domain").Value
