@@ -56,7 +56,7 @@ Public Class bitly
         Dim buff As String
         Dim doc As XDocument
 
-        query = bly_path & "shorten?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "shorten?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&" & bly_format
         ' In Visual Basic, Nothing compares equal to String.Empty, so an unset or empty
         ' optional field is left out of the query entirely.
         If ToShorten.Long_URL <> String.Empty Then query = query & "&uri=" & enc(ToShorten.Long_URL)
@@ -125,7 +125,7 @@ Public Class bitly
         Dim buff As String
         Dim doc As XDocument
 
-        query = bly_path & "expand?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "expand?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&" & bly_format
         ' If both Hash and Short_URL are set, both parameters are sent. If both are empty,
         ' neither is sent.
         If ToExpand.Hash <> String.Empty Then query = query & "&hash=" & enc(ToExpand.Hash)
@@ -158,7 +158,7 @@ Public Class bitly
         Dim buff As String
         Dim doc As XDocument
 
-        query = bly_path & "clicks?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "clicks?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&" & bly_format
         If linkData.Hash <> String.Empty Then query = query & "&hash=" & enc(linkData.Hash)
         If linkData.Short_URL <> String.Empty Then query = query & "&shortUrl=" & enc(linkData.Short_URL)
 
@@ -195,7 +195,7 @@ Public Class bitly
         Dim doc As XDocument
 
 
-        query = bly_path & "lookup?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "lookup?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&" & bly_format
         ' Each URL adds its own "url" parameter, so the key repeats once per argument. With no
         ' arguments, none is sent.
         For Each u As String In URL
@@ -242,7 +242,7 @@ Public Class bitly
         Dim buff As String
         Dim doc As XDocument
 
-        query = bly_path & "validate?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "validate?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&" & bly_format
         If x_data.x_login <> String.Empty Then query = query & "&x_login=" & enc(x_data.x_login)
         If x_data.x_apiKey <> String.Empty Then query = query & "&x_apiKey=" & enc(x_data.x_apiKey)
 
@@ -272,7 +272,7 @@ Public Class bitly
         Dim buff As String
         Dim doc As XDocument
 
-        query = bly_path & "bitly_pro_domain?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&format=xml"
+        query = bly_path & "bitly_pro_domain?login=" & enc(our_login) & "&apiKey=" & enc(our_apiKey) & "&" & bly_format
         If domainData.Domain <> String.Empty Then query = query & "&domain=" & enc(domainData.Domain)
 
         buff = client.DownloadString(query)
