@@ -96,11 +96,9 @@ Public Class bitly
     Public Function shorten(ByVal ToShorten As String) As String
         ' Only the URL is returned and the status is dropped. Callers that need the status
         ' code should use the overload taking bly_shorten_parameters.
-        Dim S As New bly_shorten_results
         Dim p As New bly_shorten_parameters
         p.Long_URL = ToShorten
-        S = shorten(p)
-        Return S.URL
+        Return shorten(p).URL
     End Function
     '------------------------------
     ' shortcut to expand url without all the extra of "expand"
@@ -109,10 +107,8 @@ Public Class bitly
         ' Only the long URL is returned and the status is dropped. The overload taking
         ' bly_expand_parameters keeps the status.
         Dim E As New bly_expand_parameters
-        Dim Q As New bly_expand_results
         E.Short_URL = ToExpand
-        Q = expand(E)
-        Return Q.Long_URL
+        Return expand(E).Long_URL
     End Function
     '------------------------------
     ' for format="xml"
